@@ -24,7 +24,7 @@ Module modWagenSplitter
             fNameBase = System.IO.Path.GetDirectoryName(fName) + "\" + System.IO.Path.GetFileNameWithoutExtension(fName)
             If fNameBase.Contains("-W") Then
                 Dim p As Short = InStr(fNameBase, "-W", CompareMethod.Binary)
-                fNameBase = fNameBase.Substring(0, p)
+                fNameBase = fNameBase.Substring(0, p - 1)
             End If
             Dim fnameW As String
 
