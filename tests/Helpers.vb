@@ -28,7 +28,10 @@ Module Helpers
         End Using
     End Function
 
-    ''' <summary>Gives loadConfig, which reads the config of the test domain, these renameAttribute entries.</summary>
+    ''' <summary>
+    ''' Gives loadConfig, which reads the config of the test domain, these renameAttribute entries,
+    ''' inside appSettings as an older config file holds them.
+    ''' </summary>
     Sub WriteRenameConfig(ByVal entries As String)
         File.WriteAllText(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile,
                           "<configuration><appSettings><appConfig><renameAttribute>" & entries &

@@ -9,13 +9,13 @@ Public Class WagenSplitterTests
     Public Sub EachCarriageGetsItsPiecesAndSteelBars()
         Dim file As String = NewFile("cut.xml", (
             <Datei><OptiZuschnittdaten>
-                <Optidaten>
+                <Optidaten><!-- bars -->
                     <Stabdaten><Teiledaten TeileNr="11" WagenNr="1" StahlTeileNr="101"/>
                         <Teiledaten TeileNr="12" WagenNr="2" StahlTeileNr1="102" StahlTeileNr2="103"/></Stabdaten>
                     <Stabdaten><Teiledaten TeileNr="13" WagenNr="2"/></Stabdaten>
                 </Optidaten>
-                <StahlOptidaten><StahlStabdaten>
-                    <StahlTeil TeileNr="101"/><StahlTeil TeileNr="102"/><StahlTeil TeileNr="103"/>
+                <StahlOptidaten><!-- steel bars --><StahlStabdaten>
+                    <StahlTeil TeileNr="101" WagenNr="1"/><StahlTeil TeileNr="102"/><StahlTeil TeileNr="103"/>
                     <StahlTeil TeileNr="13"/><StahlTeil TeileNr="104"/>
                 </StahlStabdaten></StahlOptidaten>
             </OptiZuschnittdaten></Datei>).ToString)

@@ -1,3 +1,4 @@
+Imports System.Configuration
 Imports System.Globalization
 Imports Xunit
 
@@ -13,6 +14,8 @@ Public Class XMLDecimalTests
         Dim piece As XElement = XElement.Load(file).Element("Teiledaten")
         ' XPos must match whole, Laenge may be a part of the name, Tiefe is off.
         Assert.Equal({point, "12,25", point, "12,25"}, {piece.@XPos, piece.@XPosition, piece.@Stablaenge, piece.@Tiefe})
+        ' The rules written back leave the config file readable for the configuration system.
+        Assert.NotNull(ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None).AppSettings)
     End Sub
 
     <Fact>

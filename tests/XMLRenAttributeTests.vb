@@ -1,3 +1,4 @@
+Imports System.Configuration
 Imports Xunit
 
 Public Class XMLRenAttributeTests
@@ -9,6 +10,7 @@ Public Class XMLRenAttributeTests
 
         Assert.Equal(0, Run(Function() XMLRenAttribute.Program.Main({"0", file})))
         Assert.Equal(content, IO.File.ReadAllText(file))
+        Assert.NotNull(ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None).AppSettings)
     End Sub
 
     <Fact>

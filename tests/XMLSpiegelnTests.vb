@@ -19,12 +19,15 @@ Public Class XMLSpiegelnTests
 
     <Fact>
     Public Sub Option11MirrorsEveryBarOnce()
-        Dim file As String = NewFile("bars.xml", (<Datei><OptiDaten Auftrag="A1"/><%= Bar("P1", "0") %></Datei>).ToString)
+        ' The second bar's piece has an empty off-cut angle.
+        Dim file As String = NewFile("bars.xml", (<Datei><OptiDaten Auftrag="A1"/><%= Bar("P1", "0") %>
+                                                      <Stabdaten ProfilName="P2"><Teiledaten Angehrung="45" Abgehrung=""/></Stabdaten></Datei>).ToString)
 
         Assert.Equal(0, Run(Function() XMLSpiegeln.Program.Main({"11", file})))
         Dim result As XElement = XElement.Load(file)
         Assert.Equal("1", result.<OptiDaten>.@Mirrored)
         Assert.Equal({"300", "90", "45", "20", "10", "1", "750", "1"}, Piece(result.Element("Stabdaten")))
+        Assert.Equal({"0", "45"}, {result.<Stabdaten>(1).<Teiledaten>.@Angehrung, result.<Stabdaten>(1).<Teiledaten>.@Abgehrung})
 
         Dim once As String = IO.File.ReadAllText(file)
         Assert.Equal(0, Run(Function() XMLSpiegeln.Program.Main({"11", file})))

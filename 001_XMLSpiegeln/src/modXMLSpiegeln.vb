@@ -142,8 +142,10 @@ Module modXMLSpiegeln
                         Next
                 End Select
             Next
-            ' The input file is overwritten in place, and only when no error was recorded.
-            dsFile.WriteXml(fName)
+            ' Only when no error was recorded, the data is written to a temporary file that then
+            ' replaces the input file, so a failed write leaves the input file whole.
+            dsFile.WriteXml(fName & ".tmp")
+            File.Replace(fName & ".tmp", fName, Nothing)
         Catch ex As Exception
             sErr = "Error load xml !" & ex.ToString
         End Try
@@ -355,50 +357,50 @@ ErrHandle:
                                 Try
                                     ' The angle and cut-height cases do not check for an empty
                                     ' value. An empty or unparsable value throws on conversion, is
-                                    ' ignored, and leaves its column name empty.
+                                    ' ignored and counts as 0; its column name is set first.
+                                    dxColumnNameOffCut = sourceColumn.Caption
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
                                         newDxOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
                                         newDxOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
                                     sourceRow(sourceColumn.Caption) = newDxOffCut
-                                    dxColumnNameOffCut = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
                             Case "ABGEHRUNG", "ANGLEOFFCUT"
                                 Try
+                                    dzColumnNameOffCut = sourceColumn.Caption
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
                                         newDzOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
                                         newDzOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
                                     sourceRow(sourceColumn.Caption) = newDzOffCut
-                                    dzColumnNameOffCut = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
                             Case "ANGEHRUNGID", "ANGLEONCUTID"
                                 Try
+                                    dxIDColumnNameOffCut = sourceColumn.Caption
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
                                         newDxOffCutID = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
                                         newDxOffCutID = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
                                     sourceRow(sourceColumn.Caption) = newDxOffCutID
-                                    dxIDColumnNameOffCut = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
                             Case "ABGEHRUNGID", "ANGLEOFFCUTID"
                                 Try
+                                    dzIDColumnNameOffCut = sourceColumn.Caption
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
                                         newDzOffCutID = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
                                         newDzOffCutID = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
                                     sourceRow(sourceColumn.Caption) = newDzOffCutID
-                                    dzIDColumnNameOffCut = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
@@ -512,8 +514,8 @@ ErrHandle:
                 If spiegeln <> mirrored Then
                     ' dxColumnNameOffCut holds the on-cut angle column (ANGEHRUNG/ANGLEONCUT) and
                     ' receives the off-cut value; the next block does the reverse, so each pair
-                    ' trades values. A column whose value could not be parsed has an empty name
-                    ' here and is not written, while its partner still receives 0.
+                    ' trades values. A column whose value could not be parsed receives its
+                    ' partner's value, and the partner receives 0.
                     If dxColumnNameOffCut <> "" Then
                         sourceRow(dxColumnNameOffCut) = newDzOffCut
                     End If

@@ -49,8 +49,9 @@ Module modXMLDecimal
             Catch ex As Exception
 
             End Try
-            ' Overwrites the source file in place.
-            ds.WriteXml(fName)
+            ' Replaces the source file by a temporary copy, so a failed write leaves it whole.
+            ds.WriteXml(fName & ".tmp")
+            File.Replace(fName & ".tmp", fName, Nothing)
         Catch ex As Exception
             sErr = "Error load xml !" & ex.ToString
         End Try
@@ -254,15 +255,15 @@ Module modXMLDecimal
         Catch ex As Exception
         End Try
         Try
-            If xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig/" & sSection & "/add[@" & sKey & "='" & vKey & "']") Is Nothing Then
+            If xmlDoc.SelectSingleNode("//configuration/appConfig/" & sSection & "/add[@" & sKey & "='" & vKey & "']") Is Nothing Then
                 'Neu anlegen
                 xmlNode = xmlDoc.CreateElement("add")
                 xmlNode.SetAttribute(sKey, vKey)
                 xmlNode.SetAttribute(sVal, vVal)
-                xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig/" & sSection).AppendChild(xmlNode)
+                xmlDoc.SelectSingleNode("//configuration/appConfig/" & sSection).AppendChild(xmlNode)
             Else
                 vVal = ""
-                vVal = xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig/" & sSection & "/add[@" & sKey & "='" & vKey & "']").Attributes(sVal).Value
+                vVal = xmlDoc.SelectSingleNode("//configuration/appConfig/" & sSection & "/add[@" & sKey & "='" & vKey & "']").Attributes(sVal).Value
             End If
         Catch ex As Exception
         End Try
@@ -270,11 +271,11 @@ Module modXMLDecimal
     Private Sub addKonfigVal(ByVal xmlDoc As XmlDocument, ByVal col As Dictionary(Of String, String), ByVal sSection As String, ByVal sKey As String, ByVal vKey As String)
         Dim xmlNode As XmlElement
         Try
-            If xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig/" & sSection & "/add[@" & sKey & "='" & vKey & "']") Is Nothing Then
+            If xmlDoc.SelectSingleNode("//configuration/appConfig/" & sSection & "/add[@" & sKey & "='" & vKey & "']") Is Nothing Then
                 'Neu anlegen
                 xmlNode = xmlDoc.CreateElement("add")
                 xmlNode.SetAttribute(sKey, vKey)
-                xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig/" & sSection).AppendChild(xmlNode)
+                xmlDoc.SelectSingleNode("//configuration/appConfig/" & sSection).AppendChild(xmlNode)
             End If
         Catch ex As Exception
         End Try
@@ -307,23 +308,34 @@ Module modXMLDecimal
                 xmlDoc.Load(sFile)
             End If
             Dim xmlNode As XmlElement
-            ' Creates any missing configuration, appSettings, appConfig or section nodes, so a
-            ' missing or empty config file still ends up with a full section.
+            ' Creates any missing configuration, appConfig or section nodes, so a missing or empty
+            ' config file still ends up with a full section. appConfig is declared as a section
+            ' that the configuration system skips; inside appSettings, where an older file keeps
+            ' it, it would make the file invalid, so it is moved out from there.
             If xmlDoc.SelectSingleNode("//configuration") Is Nothing Then
                 xmlNode = xmlDoc.CreateElement("configuration")
                 xmlDoc.AppendChild(xmlNode)
             End If
-            If xmlDoc.SelectSingleNode("//configuration/appSettings") Is Nothing Then
-                xmlNode = xmlDoc.CreateElement("appSettings")
+            If xmlDoc.SelectSingleNode("//configuration/configSections") Is Nothing Then
+                xmlNode = xmlDoc.CreateElement("configSections")
+                xmlDoc.SelectSingleNode("//configuration").PrependChild(xmlNode)
+            End If
+            If xmlDoc.SelectSingleNode("//configuration/configSections/section[@name='appConfig']") Is Nothing Then
+                xmlNode = xmlDoc.CreateElement("section")
+                xmlNode.SetAttribute("name", "appConfig")
+                xmlNode.SetAttribute("type", "System.Configuration.IgnoreSection, System.Configuration, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a")
+                xmlDoc.SelectSingleNode("//configuration/configSections").AppendChild(xmlNode)
+            End If
+            If xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig") IsNot Nothing Then
+                xmlDoc.SelectSingleNode("//configuration").AppendChild(xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig"))
+            End If
+            If xmlDoc.SelectSingleNode("//configuration/appConfig") Is Nothing Then
+                xmlNode = xmlDoc.CreateElement("appConfig")
                 xmlDoc.SelectSingleNode("//configuration").AppendChild(xmlNode)
             End If
-            If xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig") Is Nothing Then
-                xmlNode = xmlDoc.CreateElement("appConfig")
-                xmlDoc.SelectSingleNode("//configuration/appSettings").AppendChild(xmlNode)
-            End If
-            If xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig/" & sSection) Is Nothing Then
+            If xmlDoc.SelectSingleNode("//configuration/appConfig/" & sSection) Is Nothing Then
                 xmlNode = xmlDoc.CreateElement(sSection)
-                xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig").AppendChild(xmlNode)
+                xmlDoc.SelectSingleNode("//configuration/appConfig").AppendChild(xmlNode)
             End If
             Dim vKey As String
             Dim vVal As String
@@ -343,7 +355,7 @@ Module modXMLDecimal
             ' the file is read back, so it never becomes a rule.
             addKonfigVal(xmlDoc, col, sSection, sKey, vKey, sVal, vVal)
             Try
-                For Each elem As XmlElement In xmlDoc.SelectNodes("//configuration/appSettings/appConfig/" & sSection & "/add")
+                For Each elem As XmlElement In xmlDoc.SelectNodes("//configuration/appConfig/" & sSection & "/add")
                     Try
                         ' Entries lacking the key attribute or the value attribute are ignored.
                         If elem.Attributes.GetNamedItem(sKey) Is Nothing Then

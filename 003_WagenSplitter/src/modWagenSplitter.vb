@@ -252,7 +252,9 @@ _next1:
                         splitWagen(nlx, wagen)
                     Next
                 Else
-                    If nl.NodeType <> XmlNodeType.Element Then
+                    ' Only top-level nodes follow their sibling: inside an element the loop
+                    ' above already visits every child.
+                    If nl.NodeType <> XmlNodeType.Element And nl.ParentNode.NodeType = XmlNodeType.Document Then
                         If Not nl.NextSibling Is Nothing Then splitWagen(nl.NextSibling, wagen)
                     End If
                 End If
@@ -360,7 +362,7 @@ loop1:
                         Dim sNr As Integer
                         For Each nlax As XmlAttribute In nla
                             Select Case nlax.Name
-                                Case "TeileNr", "WagenNr", "PieceNo"
+                                Case "TeileNr", "PieceNo"
                                     sNr = Val(nlax.Value)
                                     If Not colS.Contains(sNr.ToString) Then
                                         nl.RemoveChild(nlx)
@@ -427,7 +429,7 @@ _next1:
                         getStahlFromStahlTeile(nlx)
                     Next
                 Else
-                    If nl.NodeType <> XmlNodeType.Element Then
+                    If nl.NodeType <> XmlNodeType.Element And nl.ParentNode.NodeType = XmlNodeType.Document Then
                         If Not nl.NextSibling Is Nothing Then getStahlFromStahlTeile(nl.NextSibling)
                     End If
                 End If

@@ -45,8 +45,12 @@ Module modXMLRenAttribute
                 renameColumns(ds)
                 renameTables(ds)
 
-                ' The renamed data overwrites the source file in place.
-                ds.WriteXml(fName)
+                ' The renamed data replaces the source file by a temporary copy, so a failed
+                ' write leaves it whole. A failed rename skips the write.
+                If sErr = "" Then
+                    ds.WriteXml(fName & ".tmp")
+                    File.Replace(fName & ".tmp", fName, Nothing)
+                End If
             End If
 
         Catch ex As Exception
@@ -92,7 +96,7 @@ Module modXMLRenAttribute
                                 End If
                             Next
                         Catch ex As Exception
-
+                            sErr = "Error rename column !" & ex.ToString
                         End Try
                     Next
                 Catch ex As Exception
@@ -116,7 +120,7 @@ Module modXMLRenAttribute
                         End If
                     Next
                 Catch ex As Exception
-
+                    sErr = "Error rename table !" & ex.ToString
                 End Try
             Next
         Catch ex As Exception
@@ -144,15 +148,15 @@ Module modXMLRenAttribute
     Private Sub addKonfigVal(ByVal xmlDoc As XmlDocument, ByVal col As Dictionary(Of String, String), ByVal sSection As String, ByVal sKey As String, ByVal vKey As String, ByVal sVal As String, ByVal vVal As String)
         'add key wenn noch nicht genutzt, sonst get info lesen
         Try
-            If xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig/" & sSection & "/add[@" & sKey & "='" & vKey & "']") Is Nothing Then
+            If xmlDoc.SelectSingleNode("//configuration/appConfig/" & sSection & "/add[@" & sKey & "='" & vKey & "']") Is Nothing Then
                 Dim xmlElm As XmlElement = xmlDoc.CreateElement("add")
                 xmlElm.SetAttribute(sKey, vKey)
                 xmlElm.SetAttribute(sVal, vVal)
 
-                xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig/" & sSection).AppendChild(xmlElm)
+                xmlDoc.SelectSingleNode("//configuration/appConfig/" & sSection).AppendChild(xmlElm)
             Else
                 vVal = ""
-                vVal = xmlDoc.SelectSingleNode("//configuration/appSettings/appConfig/" & sSection & "/add[@" & sKey & "='" & vKey & "']").Attributes(sVal).Value
+                vVal = xmlDoc.SelectSingleNode("//configuration/appConfig/" & sSection & "/add[@" & sKey & "='" & vKey & "']").Attributes(sVal).Value
             End If
         Catch ex As Exception
 
@@ -188,24 +192,35 @@ Module modXMLRenAttribute
             ' load the config document
             If File.Exists(sFile) Then xml.Load(sFile)
 
-            ' Each missing level of configuration/appSettings/appConfig/section is created, so the
-            ' SelectSingleNode calls that follow never return Nothing.
+            ' Each missing level of configuration/appConfig/section is created, so the
+            ' SelectSingleNode calls that follow never return Nothing. appConfig is declared as a
+            ' section that the configuration system skips; inside appSettings, where an older file
+            ' keeps it, it would make the file invalid, so it is moved out from there.
             If xml.SelectSingleNode("//configuration") Is Nothing Then
                 Dim xmlElm As XmlElement = xml.CreateElement("configuration")
                 xml.AppendChild(xmlElm)
             End If
-            If xml.SelectSingleNode("//configuration/appSettings") Is Nothing Then
-                Dim xmlElm As XmlElement = xml.CreateElement("appSettings")
+            If xml.SelectSingleNode("//configuration/configSections") Is Nothing Then
+                Dim xmlElm As XmlElement = xml.CreateElement("configSections")
+                xml.SelectSingleNode("//configuration").PrependChild(xmlElm)
+            End If
+            If xml.SelectSingleNode("//configuration/configSections/section[@name='appConfig']") Is Nothing Then
+                Dim xmlElm As XmlElement = xml.CreateElement("section")
+                xmlElm.SetAttribute("name", "appConfig")
+                xmlElm.SetAttribute("type", "System.Configuration.IgnoreSection, System.Configuration, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a")
+                xml.SelectSingleNode("//configuration/configSections").AppendChild(xmlElm)
+            End If
+            If xml.SelectSingleNode("//configuration/appSettings/appConfig") IsNot Nothing Then
+                xml.SelectSingleNode("//configuration").AppendChild(xml.SelectSingleNode("//configuration/appSettings/appConfig"))
+            End If
+            If xml.SelectSingleNode("//configuration/appConfig") Is Nothing Then
+                Dim xmlElm As XmlElement = xml.CreateElement("appConfig")
                 xml.SelectSingleNode("//configuration").AppendChild(xmlElm)
             End If
-            If xml.SelectSingleNode("//configuration/appSettings/appConfig") Is Nothing Then
-                Dim xmlElm As XmlElement = xml.CreateElement("appConfig")
-                xml.SelectSingleNode("//configuration/appSettings").AppendChild(xmlElm)
-            End If
 
-            If xml.SelectSingleNode("//configuration/appSettings/appConfig/" & sSection) Is Nothing Then
+            If xml.SelectSingleNode("//configuration/appConfig/" & sSection) Is Nothing Then
                 Dim xmlElm As XmlElement = xml.CreateElement(sSection)
-                xml.SelectSingleNode("//configuration/appSettings/appConfig").AppendChild(xmlElm)
+                xml.SelectSingleNode("//configuration/appConfig").AppendChild(xmlElm)
             End If
             Dim selKey As String = ""
             Dim selVal As String = ""
@@ -215,7 +230,7 @@ Module modXMLRenAttribute
 
             Try
                 Dim xmlElm As XmlElement
-                For Each xmlElm In xml.SelectNodes("//configuration/appSettings/appConfig/" & sSection & "/add")
+                For Each xmlElm In xml.SelectNodes("//configuration/appConfig/" & sSection & "/add")
                     Try
                         If xmlElm.Attributes.GetNamedItem(sKey) Is Nothing Then
                             'kein schlüssel -> next
