@@ -191,31 +191,31 @@ ErrHandle:
 
             For Each sourceRow As DataRow In sourceRows
                 Dim mirrored As Short = 0
-                Dim newDxOffCut As Double = 0
-                Dim newDzOffCut As Double = 0
-                Dim newDzKappHoehePos As Double = 0
-                Dim newDxKappHoehePosNeg As Double = 0
-                Dim newDxOffCutID As Double = 0
-                Dim newDzOffCutID As Double = 0
-                Dim dxColumnNameOffCut As String = ""
-                Dim dzColumnNameOffCut As String = ""
-                Dim dzKappHoehePos As String = ""
-                Dim dxKappHoehePosNeg As String = ""
-                Dim dxIDColumnNameOffCut As String = ""
-                Dim dzIDColumnNameOffCut As String = ""
+                Dim newAngleOnCut As Double = 0
+                Dim newAngleOffCut As Double = 0
+                Dim newCutHeightOnCut As Double = 0
+                Dim newCutHeightOffCut As Double = 0
+                Dim newAngleOnCutID As Double = 0
+                Dim newAngleOffCutID As Double = 0
+                Dim angleOnCutColumnName As String = ""
+                Dim angleOffCutColumnName As String = ""
+                Dim cutHeightOnCutColumnName As String = ""
+                Dim cutHeightOffCutColumnName As String = ""
+                Dim angleOnCutIDColumnName As String = ""
+                Dim angleOffCutIDColumnName As String = ""
                 Dim pieceLength As Double = 0
-                Dim newDz As Double = 0
-                Dim newDx As Double = 0
-                Dim dzColumnName As String = ""
-                Dim dxColumnName As String = ""
-                Dim newDz2 As Double = 0
-                Dim newDx2 As Double = 0
-                Dim dz2ColumnName As String = ""
-                Dim dx2ColumnName As String = ""
-                Dim newDz3 As Double = 0
-                Dim newDx3 As Double = 0
-                Dim dz3ColumnName As String = ""
-                Dim dx3ColumnName As String = ""
+                Dim newSteelLength As Double = 0
+                Dim newSteelDepth As Double = 0
+                Dim steelLengthColumnName As String = ""
+                Dim steelDepthColumnName As String = ""
+                Dim newSteelLength1 As Double = 0
+                Dim newSteelDepth1 As Double = 0
+                Dim steelLength1ColumnName As String = ""
+                Dim steelDepth1ColumnName As String = ""
+                Dim newSteelLength2 As Double = 0
+                Dim newSteelDepth2 As Double = 0
+                Dim steelLength2ColumnName As String = ""
+                Dim steelDepth2ColumnName As String = ""
 
                 Try
                     ' A missing or empty Mirrored value counts as 0, not yet mirrored.
@@ -268,13 +268,13 @@ ErrHandle:
                                     Dim value As String = sourceRow(sourceColumn.Caption).ToString
                                     If Len(value) > 0 Then
                                         If Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                            newDz = value.Replace(".", ",")
+                                            newSteelLength = value.Replace(".", ",")
                                         Else
-                                            newDz = value.Replace(",", ".")
+                                            newSteelLength = value.Replace(",", ".")
                                         End If
-                                        sourceRow(sourceColumn.Caption) = newDz
+                                        sourceRow(sourceColumn.Caption) = newSteelLength
                                     End If
-                                    dzColumnName = sourceColumn.Caption
+                                    steelLengthColumnName = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
@@ -283,13 +283,13 @@ ErrHandle:
                                     Dim value As String = sourceRow(sourceColumn.Caption).ToString
                                     If Len(value) > 0 Then
                                         If Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                            newDz2 = value.Replace(".", ",")
+                                            newSteelLength1 = value.Replace(".", ",")
                                         Else
-                                            newDz2 = value.Replace(",", ".")
+                                            newSteelLength1 = value.Replace(",", ".")
                                         End If
-                                        sourceRow(sourceColumn.Caption) = newDz2
+                                        sourceRow(sourceColumn.Caption) = newSteelLength1
                                     End If
-                                    dz2ColumnName = sourceColumn.Caption
+                                    steelLength1ColumnName = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
@@ -298,13 +298,13 @@ ErrHandle:
                                     Dim value As String = sourceRow(sourceColumn.Caption).ToString
                                     If Len(value) > 0 Then
                                         If Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                            newDz3 = value.Replace(".", ",")
+                                            newSteelLength2 = value.Replace(".", ",")
                                         Else
-                                            newDz3 = value.Replace(",", ".")
+                                            newSteelLength2 = value.Replace(",", ".")
                                         End If
-                                        sourceRow(sourceColumn.Caption) = newDz3
+                                        sourceRow(sourceColumn.Caption) = newSteelLength2
                                     End If
-                                    dz3ColumnName = sourceColumn.Caption
+                                    steelLength2ColumnName = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
@@ -313,13 +313,13 @@ ErrHandle:
                                     Dim value As String = sourceRow(sourceColumn.Caption).ToString
                                     If Len(value) > 0 Then
                                         If Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                            newDx = value.Replace(".", ",")
+                                            newSteelDepth = value.Replace(".", ",")
                                         Else
-                                            newDx = value.Replace(",", ".")
+                                            newSteelDepth = value.Replace(",", ".")
                                         End If
-                                        sourceRow(sourceColumn.Caption) = newDx
+                                        sourceRow(sourceColumn.Caption) = newSteelDepth
                                     End If
-                                    dxColumnName = sourceColumn.Caption
+                                    steelDepthColumnName = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
@@ -328,13 +328,13 @@ ErrHandle:
                                     Dim value As String = sourceRow(sourceColumn.Caption).ToString
                                     If Len(value) > 0 Then
                                         If Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                            newDx2 = value.Replace(".", ",")
+                                            newSteelDepth1 = value.Replace(".", ",")
                                         Else
-                                            newDx2 = value.Replace(",", ".")
+                                            newSteelDepth1 = value.Replace(",", ".")
                                         End If
-                                        sourceRow(sourceColumn.Caption) = newDx2
+                                        sourceRow(sourceColumn.Caption) = newSteelDepth1
                                     End If
-                                    dx2ColumnName = sourceColumn.Caption
+                                    steelDepth1ColumnName = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
@@ -343,13 +343,13 @@ ErrHandle:
                                     Dim value As String = sourceRow(sourceColumn.Caption).ToString
                                     If Len(value) > 0 Then
                                         If Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                            newDx3 = value.Replace(".", ",")
+                                            newSteelDepth2 = value.Replace(".", ",")
                                         Else
-                                            newDx3 = value.Replace(",", ".")
+                                            newSteelDepth2 = value.Replace(",", ".")
                                         End If
-                                        sourceRow(sourceColumn.Caption) = newDx3
+                                        sourceRow(sourceColumn.Caption) = newSteelDepth2
                                     End If
-                                    dx3ColumnName = sourceColumn.Caption
+                                    steelDepth2ColumnName = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
@@ -358,61 +358,61 @@ ErrHandle:
                                     ' The angle and cut-height cases do not check for an empty
                                     ' value. An empty or unparsable value throws on conversion, is
                                     ' ignored and counts as 0; its column name is set first.
-                                    dxColumnNameOffCut = sourceColumn.Caption
+                                    angleOnCutColumnName = sourceColumn.Caption
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                        newDxOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
+                                        newAngleOnCut = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
-                                        newDxOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
+                                        newAngleOnCut = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
-                                    sourceRow(sourceColumn.Caption) = newDxOffCut
+                                    sourceRow(sourceColumn.Caption) = newAngleOnCut
                                 Catch ex As Exception
 
                                 End Try
                             Case "ABGEHRUNG", "ANGLEOFFCUT"
                                 Try
-                                    dzColumnNameOffCut = sourceColumn.Caption
+                                    angleOffCutColumnName = sourceColumn.Caption
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                        newDzOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
+                                        newAngleOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
-                                        newDzOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
+                                        newAngleOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
-                                    sourceRow(sourceColumn.Caption) = newDzOffCut
+                                    sourceRow(sourceColumn.Caption) = newAngleOffCut
                                 Catch ex As Exception
 
                                 End Try
                             Case "ANGEHRUNGID", "ANGLEONCUTID"
                                 Try
-                                    dxIDColumnNameOffCut = sourceColumn.Caption
+                                    angleOnCutIDColumnName = sourceColumn.Caption
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                        newDxOffCutID = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
+                                        newAngleOnCutID = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
-                                        newDxOffCutID = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
+                                        newAngleOnCutID = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
-                                    sourceRow(sourceColumn.Caption) = newDxOffCutID
+                                    sourceRow(sourceColumn.Caption) = newAngleOnCutID
                                 Catch ex As Exception
 
                                 End Try
                             Case "ABGEHRUNGID", "ANGLEOFFCUTID"
                                 Try
-                                    dzIDColumnNameOffCut = sourceColumn.Caption
+                                    angleOffCutIDColumnName = sourceColumn.Caption
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                        newDzOffCutID = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
+                                        newAngleOffCutID = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
-                                        newDzOffCutID = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
+                                        newAngleOffCutID = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
-                                    sourceRow(sourceColumn.Caption) = newDzOffCutID
+                                    sourceRow(sourceColumn.Caption) = newAngleOffCutID
                                 Catch ex As Exception
 
                                 End Try
                             Case "KAPPHOEHEANSCHNITT"
                                 Try
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                        newDzKappHoehePos = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
+                                        newCutHeightOnCut = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
-                                        newDzKappHoehePos = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
+                                        newCutHeightOnCut = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
-                                    sourceRow(sourceColumn.Caption) = newDzKappHoehePos
-                                    dzKappHoehePos = sourceColumn.Caption
+                                    sourceRow(sourceColumn.Caption) = newCutHeightOnCut
+                                    cutHeightOnCutColumnName = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
@@ -430,19 +430,19 @@ ErrHandle:
                                         ' partner names.
                                         Continue Do
                                     End If
-                                    dxKappHoehePosNeg = "KappHoeheAbschnitt"
+                                    cutHeightOffCutColumnName = "KappHoeheAbschnitt"
                                 Catch ex As Exception
 
                                 End Try
                             Case "CUTHEIGHTONCUT"
                                 Try
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                        newDzKappHoehePos = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
+                                        newCutHeightOnCut = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
-                                        newDzKappHoehePos = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
+                                        newCutHeightOnCut = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
-                                    sourceRow(sourceColumn.Caption) = newDzKappHoehePos
-                                    dzKappHoehePos = sourceColumn.Caption
+                                    sourceRow(sourceColumn.Caption) = newCutHeightOnCut
+                                    cutHeightOnCutColumnName = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
@@ -453,19 +453,19 @@ ErrHandle:
                                         sourceTable.Columns.Add(column)
                                         Continue Do
                                     End If
-                                    dxKappHoehePosNeg = "CutHeightOffCut"
+                                    cutHeightOffCutColumnName = "CutHeightOffCut"
                                 Catch ex As Exception
 
                                 End Try
                             Case "KAPPHOEHEABSCHNITT"
                                 Try
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                        newDxKappHoehePosNeg = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
+                                        newCutHeightOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
-                                        newDxKappHoehePosNeg = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
+                                        newCutHeightOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
-                                    sourceRow(sourceColumn.Caption) = newDxKappHoehePosNeg
-                                    dxKappHoehePosNeg = sourceColumn.Caption
+                                    sourceRow(sourceColumn.Caption) = newCutHeightOffCut
+                                    cutHeightOffCutColumnName = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
@@ -476,19 +476,19 @@ ErrHandle:
                                         sourceTable.Columns.Add(column)
                                         Continue Do
                                     End If
-                                    dzKappHoehePos = "KappHoeheAnschnitt"
+                                    cutHeightOnCutColumnName = "KappHoeheAnschnitt"
                                 Catch ex As Exception
 
                                 End Try
                             Case "CUTHEIGHTOFFCUT"
                                 Try
                                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
-                                        newDxKappHoehePosNeg = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
+                                        newCutHeightOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(".", ",")
                                     Else
-                                        newDxKappHoehePosNeg = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
+                                        newCutHeightOffCut = sourceRow(sourceColumn.Caption).ToString.Replace(",", ".")
                                     End If
-                                    sourceRow(sourceColumn.Caption) = newDxKappHoehePosNeg
-                                    dxKappHoehePosNeg = sourceColumn.Caption
+                                    sourceRow(sourceColumn.Caption) = newCutHeightOffCut
+                                    cutHeightOffCutColumnName = sourceColumn.Caption
                                 Catch ex As Exception
 
                                 End Try
@@ -499,7 +499,7 @@ ErrHandle:
                                         sourceTable.Columns.Add(column)
                                         Continue Do
                                     End If
-                                    dzKappHoehePos = "CutHeightOnCut"
+                                    cutHeightOnCutColumnName = "CutHeightOnCut"
                                 Catch ex As Exception
 
                                 End Try
@@ -512,48 +512,46 @@ ErrHandle:
                 ' with the same flag leaves it unchanged, and a flag of 0 against a row marked 1
                 ' swaps the values back.
                 If spiegeln <> mirrored Then
-                    ' dxColumnNameOffCut holds the on-cut angle column (ANGEHRUNG/ANGLEONCUT) and
-                    ' receives the off-cut value; the next block does the reverse, so each pair
-                    ' trades values. A column whose value could not be parsed receives its
-                    ' partner's value, and the partner receives 0.
-                    If dxColumnNameOffCut <> "" Then
-                        sourceRow(dxColumnNameOffCut) = newDzOffCut
+                    ' The on-cut angle column receives the off-cut value; the next block does the
+                    ' reverse, so each pair trades values. A column whose value could not be parsed
+                    ' receives its partner's value, and the partner receives 0.
+                    If angleOnCutColumnName <> "" Then
+                        sourceRow(angleOnCutColumnName) = newAngleOffCut
                     End If
 
-                    If dzColumnNameOffCut <> "" Then
-                        sourceRow(dzColumnNameOffCut) = newDxOffCut
+                    If angleOffCutColumnName <> "" Then
+                        sourceRow(angleOffCutColumnName) = newAngleOnCut
                     End If
 
-                    If dxIDColumnNameOffCut <> "" Then
-                        sourceRow(dxIDColumnNameOffCut) = newDzOffCutID
+                    If angleOnCutIDColumnName <> "" Then
+                        sourceRow(angleOnCutIDColumnName) = newAngleOffCutID
                     End If
 
-                    If dzIDColumnNameOffCut <> "" Then
-                        sourceRow(dzIDColumnNameOffCut) = newDxOffCutID
+                    If angleOffCutIDColumnName <> "" Then
+                        sourceRow(angleOffCutIDColumnName) = newAngleOnCutID
                     End If
 
-                    ' Same swap for the cut heights: dzKappHoehePos names the on-cut column and
-                    ' dxKappHoehePosNeg the off-cut column.
-                    If dzKappHoehePos <> "" Then
-                        sourceRow(dzKappHoehePos) = newDxKappHoehePosNeg
+                    ' Same swap for the cut heights.
+                    If cutHeightOnCutColumnName <> "" Then
+                        sourceRow(cutHeightOnCutColumnName) = newCutHeightOffCut
                     End If
 
-                    If dxKappHoehePosNeg <> "" Then
-                        sourceRow(dxKappHoehePosNeg) = newDzKappHoehePos
+                    If cutHeightOffCutColumnName <> "" Then
+                        sourceRow(cutHeightOffCutColumnName) = newCutHeightOnCut
                     End If
 
                     ' The insert depth is recomputed from the other end of the piece: length 1000,
                     ' steel length 600 and depth 100 give 1000 - 600 - 100 = 300. This runs only
                     ' when both steel values are above 0. It runs after the scan, so pieceLength
                     ' is known whatever the position of the length column.
-                    If dxColumnName <> "" And dzColumnName <> "" And newDz > 0 And newDx > 0 Then
-                        sourceRow(dxColumnName) = pieceLength - newDz - newDx
+                    If steelDepthColumnName <> "" And steelLengthColumnName <> "" And newSteelLength > 0 And newSteelDepth > 0 Then
+                        sourceRow(steelDepthColumnName) = pieceLength - newSteelLength - newSteelDepth
                     End If
-                    If dx2ColumnName <> "" And dz2ColumnName <> "" And newDz2 > 0 And newDx2 > 0 Then
-                        sourceRow(dx2ColumnName) = pieceLength - newDz2 - newDx2
+                    If steelDepth1ColumnName <> "" And steelLength1ColumnName <> "" And newSteelLength1 > 0 And newSteelDepth1 > 0 Then
+                        sourceRow(steelDepth1ColumnName) = pieceLength - newSteelLength1 - newSteelDepth1
                     End If
-                    If dx3ColumnName <> "" And dz3ColumnName <> "" And newDz3 > 0 And newDx3 > 0 Then
-                        sourceRow(dx3ColumnName) = pieceLength - newDz3 - newDx3
+                    If steelDepth2ColumnName <> "" And steelLength2ColumnName <> "" And newSteelLength2 > 0 And newSteelDepth2 > 0 Then
+                        sourceRow(steelDepth2ColumnName) = pieceLength - newSteelLength2 - newSteelDepth2
                     End If
                 End If
 
