@@ -672,10 +672,8 @@ ErrHandle:
     ''' 32-bit processes.
     ''' </summary>
     Friend Function getConnStr(ByVal path As String) As String
-        Dim connStr As String = ""
-        connStr = "Data Source=" & Chr(34) & path & Chr(34) & ";" & _
-            "Provider=" & Chr(34) & "Microsoft.Jet.OLEDB.4.0" & Chr(34)
-        Return connStr
+        Return "Data Source=" & ControlChars.Quote & path & ControlChars.Quote & ";" & _
+            "Provider=" & ControlChars.Quote & "Microsoft.Jet.OLEDB.4.0" & ControlChars.Quote
     End Function
 
     ''' <summary>
