@@ -275,10 +275,10 @@ _next1:
                 Select Case nlxl.Name
                     Case "Teiledaten", "PieceData"
                         Dim b As Boolean = False
-                        Dim st3 As Integer = -1
+                        Dim st As Integer = -1
                         Dim st2 As Integer = -1
                         Dim st1 As Integer = -1
-                        Dim sts As Integer = -1
+                        Dim teileNr As Integer = -1
                         Dim nla As XmlAttributeCollection = nlxl.Attributes
                         If Not nla Is Nothing Then
                             b = False
@@ -291,10 +291,10 @@ _next1:
                                         st2 = Val(nlax.Value)
                                         b = True
                                     Case "StahlTeileNr"
-                                        st3 = Val(nlax.Value)
+                                        st = Val(nlax.Value)
                                         b = True
                                     Case "TeileNr"
-                                        sts = Val(nlax.Value)
+                                        teileNr = Val(nlax.Value)
                                 End Select
                             Next
                         End If
@@ -304,13 +304,13 @@ _next1:
                         ' non-numeric values (Val gives 0) are skipped.
                         If Not b Then
 
-                            If sts > 0 Then
+                            If teileNr > 0 Then
                                 Try
                                     ' Keys come from Integer.ToString, so "007" and "7" share the
                                     ' key "7", matching the lookups in delDiffStahlNr and
                                     ' getStahlFromStahlTeile. A number already present makes Add
                                     ' throw; that is shown in a dialog and collection goes on.
-                                    colS.Add(sts.ToString, sts.ToString)
+                                    colS.Add(teileNr.ToString, teileNr.ToString)
                                 Catch ex As Exception
                                     msgBoxComm(ex.ToString, MsgBoxStyle.SystemModal, ex)
                                 End Try
@@ -318,9 +318,9 @@ _next1:
                             End If
 
                         Else
-                            If st3 > 0 Then
+                            If st > 0 Then
                                 Try
-                                    colS.Add(st3.ToString, st3.ToString)
+                                    colS.Add(st.ToString, st.ToString)
                                 Catch ex As Exception
                                     msgBoxComm(ex.ToString, MsgBoxStyle.SystemModal, ex)
                                 End Try
