@@ -102,7 +102,6 @@ Module modXMLSpiegeln
                             Next
                             If profilName <> "" Then
                                 Dim spiegeln As Short = 0
-                                Dim dRow As DataRow = Nothing
                                 If vOption <> 11 Then
                                     'search now the mirror property from profildatabase
                                     dvProfil.RowFilter = "ProfilName='" & profilName.Replace("'", "''") & "'"

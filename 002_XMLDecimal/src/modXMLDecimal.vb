@@ -22,7 +22,6 @@ Module modXMLDecimal
     Public Function XMLDecimal(ByVal vOption As Short, ByVal fName As String, ByVal applicationPath As String) As Integer
         XMLDecimal = 0 'Success
         Dim ds As DataSet
-        Dim vw As DataView = Nothing
         sErr = "" 'Init
         appPath = applicationPath
         ' An empty applicationPath falls back to the executable's folder.

@@ -19,10 +19,6 @@ Module modXMLRenAttribute
                             ByVal applicationPath As String) As Integer
 
         Dim ds As DataSet
-        Dim dv As DataView = Nothing
-        Dim ix As Integer = 0
-        Dim i As Integer = 0
-        Dim nameWholeTable As String = ""
 
         appPath = applicationPath
         If appPath = "" Then
@@ -40,7 +36,6 @@ Module modXMLRenAttribute
             If colRenameAttribute.Count > 0 Then
                 ds = New DataSet
                 ds.ReadXml(fName)
-                nameWholeTable = Path.GetFileNameWithoutExtension(fName)
 
                 renameColumns(ds)
                 renameTables(ds)
